@@ -61,7 +61,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         mData.Field("TS") = Now
         ' Clears bit &H100 and keeps every other bit, because x And (x Xor &H100) equals x And Not
         ' &H100. For example, &H1FF gives &HFF, and &H0FF stays &HFF.
-        mData.Let_Field("SYS_FLAGS") = Int(mData.Field("SYS_FLAGS")) And (Int(mData.Field("SYS_FLAGS")) Xor &H100I)
+        mData.let_Field("SYS_FLAGS", Int(mData.Field("SYS_FLAGS")) And (Int(mData.Field("SYS_FLAGS")) Xor &H100I))
         vRes = mData.Update
         Return vRes
     End Function
@@ -546,14 +546,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".") > 0 Then
                 ' xIgnoreDataChain is set on this object before writing through the link.
-                mData.Let_Attributes(ISAFObjectAttributeEnum.xIgnoreDataChain) = True
+                mData.let_Attributes(ISAFObjectAttributeEnum.xIgnoreDataChain, True)
                 Dim tmpPos As Integer
                 tmpPos = InStr(1, pIndex, ".")
                 Dim tmpObj As ISAFObject
                 tmpObj = mData.Field(Left(pIndex, tmpPos - 1))
                 tmpObj.Field(Mid(pIndex, tmpPos + 1)) = Value
             Else
-                mData.Let_Field(pIndex) = Value
+                mData.let_Field(pIndex, Value)
             End If
         End Set
     End Property
@@ -657,7 +657,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             If IsReference(Value) Then
                 mData.Attributes(index) = Value
             Else
-                mData.Let_Attributes(index) = Value
+                mData.let_Attributes(index, Value)
             End If
         End Set
     End Property

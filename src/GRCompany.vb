@@ -2500,7 +2500,7 @@ CleanUp:
         End Get
     End Property
     '----------------------------------------------------------------------------------------
-    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get

@@ -357,7 +357,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
     End Property
 
-    Private Property Index(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property Index(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return (mData.Field(pIndex))
         End Get
