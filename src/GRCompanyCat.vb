@@ -54,7 +54,7 @@ Imports Mellaria.SAF.ServFunctions
                 rsTemp = mSAFConnect.Parent.InitObject("select top 1 A.ID" & SAFName & ", B.Category" + vbCrLf + _
                             "from " & SAFName & "CatRel A with (nolock) inner join " & SAFName & "Cat B with (nolock) on A.ID" & SAFName & "Cat=B.ID" + vbCrLf + _
                             "where B.Category=N'" & Replace(Trim(CStr(mData.Field("Category"))), "'", "''") & "'" + vbCrLf + _
-                            "      and A.ID in (select ID" & SAFName & " from " & SAFName & "CatRel where ID" & SAFName & "Cat=" & CStr(mData.Field("ID")) + _
+                            "      and A.ID" & SAFName & " in (select ID" & SAFName & " from " & SAFName & "CatRel where ID" & SAFName & "Cat=" & CStr(mData.Field("ID")) + _
                             ")" + vbCrLf + _
                             "group by A.ID" & SAFName & ", B.Category" + vbCrLf + _
                             "having Count(*)>1")

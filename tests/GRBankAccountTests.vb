@@ -76,7 +76,7 @@ Public Class GRBankAccountTests
       host.Connect.Run("DROP INDEX I_GRBankAccount_NAME")
       host.Run("GRBankAccount", "UpdateTableStruc", "Action", action)
       Assert.Equal(prevStrucChange, CStr(host.Value("SELECT OptValue FROM SAFOption WHERE Name='PrevStrucChange'")))
-      Assert.Equal(foreign, CStr(host.Value("SELECT group_concat(BankAccNo || '=' || ForeignAccount) FROM GRBankAccount")))
+      Assert.Equal(foreign, CStr(host.Value("SELECT group_concat(F) FROM (SELECT BankAccNo || '=' || ForeignAccount AS F FROM GRBankAccount ORDER BY ID)")))
       Assert.Equal(1L, CLng(host.Value("SELECT COUNT(*) FROM sqlite_master WHERE name='I_GRBankAccount_NAME'")))
     End Using
   End Sub
