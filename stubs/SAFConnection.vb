@@ -45,7 +45,7 @@ Namespace SAFTypeLibNET
       Return text
     End Function
 
-    Friend Function Command(ByVal sql As String, ByVal values() As Object) As SqliteCommand
+    Private Function Command(ByVal sql As String, ByVal values() As Object) As SqliteCommand
       Dim cmd As SqliteCommand = mDb.CreateCommand()
       cmd.CommandText = MapSQL(sql)
       cmd.Transaction = mTransaction

@@ -39,11 +39,6 @@ Namespace SAFTypeLibNET
     Implements ISAFFields
     Private ReadOnly mFields As New List(Of ISAFField)
 
-    ''' <summary>The field of that name, ignoring case; Nothing when there is none.</summary>
-    Public Function Item(ByVal name As String) As ISAFField
-      Return mFields.Find(Function(field) String.Equals(field.Name, name, StringComparison.OrdinalIgnoreCase))
-    End Function
-
     Public Sub Clear() Implements ISAFFields.Clear
       mFields.Clear()
     End Sub
@@ -166,7 +161,7 @@ Namespace SAFTypeLibNET
 
     ''' <summary>A value as the field's type gives it; NULL is Nothing.</summary>
     Private Shared Function Typed(ByVal value As Object, ByVal field As ISAFField) As Object
-      If value Is Nothing OrElse IsDBNull(value) OrElse field Is Nothing Then Return If(IsDBNull(value), Nothing, value)
+      If value Is Nothing OrElse field Is Nothing Then Return value
       Select Case field.FType
         Case SAFDataType.SAF_TYPE_INT, SAFDataType.SAF_TYPE_SERIAL : Return CInt(value)
         Case SAFDataType.SAF_TYPE_CHAR, SAFDataType.ftText : Return CStr(value)
@@ -456,12 +451,8 @@ Namespace SAFTypeLibNET
       Dim indexes As SAFParams = If(mParent Is Nothing, Nothing, TryCast(mParent.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_CREATE_PARAMS), SAFParams))
       If indexes Is Nothing Then Return True
       For Each index As String In indexes.Names.Where(Function(key) key.StartsWith("U_") OrElse key.StartsWith("I_"))
-        Dim keys As New List(Of String)
-        While ParamsValue(indexes, index, "Field_" & (keys.Count + 1)) IsNot Nothing
-          keys.Add(CStr(ParamsValue(indexes, index, "Field_" & (keys.Count + 1))))
-        End While
         Dim unique As Boolean = CBool(If(ParamsValue(indexes, index, "Unique"), False))
-        mConnect.Run("CREATE " & If(unique, "UNIQUE ", "") & "INDEX IF NOT EXISTS " & index & " ON " & SAFType & " (" & String.Join(", ", keys) & ")")
+        mConnect.Run("CREATE " & If(unique, "UNIQUE ", "") & "INDEX IF NOT EXISTS " & index & " ON " & SAFType & " (" & String.Join(", ", IndexFields(indexes, index)) & ")")
       Next
       Return True
     End Function

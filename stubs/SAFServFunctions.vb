@@ -37,6 +37,15 @@ Namespace ServFunctions
       Return If(found Is Nothing, 0, found.Count)
     End Function
 
+    ''' <summary>The fields Field_1..n of an index definition.</summary>
+    Friend Function IndexFields(ByVal indexes As ISAFParams, ByVal index As String) As List(Of String)
+      Dim names As New List(Of String)
+      While ParamsValue(indexes, index, "Field_" & (names.Count + 1)) IsNot Nothing
+        names.Add(CStr(ParamsValue(indexes, index, "Field_" & (names.Count + 1))))
+      End While
+      Return names
+    End Function
+
     Private Function Connection(ByVal obj As ISAFObject) As SAFConnection
       Return DirectCast(obj.SAFConnect, SAFConnection)
     End Function
@@ -51,10 +60,7 @@ Namespace ServFunctions
       Dim messages As New List(Of String)
       For Each index As String In indexes.Names
         If Not CBool(If(ParamsValue(indexes, index, "Unique"), False)) Then Continue For
-        Dim names As New List(Of String)
-        While ParamsValue(indexes, index, "Field_" & (names.Count + 1)) IsNot Nothing
-          names.Add(CStr(ParamsValue(indexes, index, "Field_" & (names.Count + 1))))
-        End While
+        Dim names As List(Of String) = IndexFields(indexes, index)
         Dim values As List(Of Object) = names.Select(Function(name) obj.Field(name)).ToList()
         If values.Any(Function(value) value Is Nothing OrElse CStr(value) = "") Then Continue For
         Dim sql As String = "SELECT COUNT(*) FROM " & obj.SAFType & " WHERE " & String.Join(" AND ", names.Select(Function(name, i) name & "=@p" & i)) & " AND ID<>@p" & names.Count
