@@ -77,8 +77,6 @@ Namespace SAFTypeLibNET
     Private mIsNew As Boolean
     Private mPosBeforeNew As Integer
     Private mSaved As Dictionary(Of String, Object)
-    Private mParent As ISAFObject
-    Private mSAFConnect As ISAFConnect
 
     Public Sub New(ByVal connect As SAFConnection, ByVal typeName As String, Optional ByVal isReadOnly As Boolean = False)
       mConnect = connect
@@ -94,27 +92,12 @@ Namespace SAFTypeLibNET
     ''' <summary>The table: the wrapping object's type, else the type this object was made for.</summary>
     Public ReadOnly Property SAFType As String Implements ISAFObject.SAFType
       Get
-        Return If(mParent Is Nothing, mTypeName, mParent.SAFType)
+        Return If(Parent Is Nothing, mTypeName, Parent.SAFType)
       End Get
     End Property
 
     Public Property Parent As ISAFObject Implements ISAFObject.Parent
-      Get
-        Return mParent
-      End Get
-      Set(ByVal value As ISAFObject)
-        mParent = value
-      End Set
-    End Property
-
     Public Property SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
-      Get
-        Return mSAFConnect
-      End Get
-      Set(ByVal value As ISAFConnect)
-        mSAFConnect = value
-      End Set
-    End Property
 
     Public ReadOnly Property Fields As ISAFFields Implements ISAFObject.Fields
       Get
@@ -291,7 +274,7 @@ Namespace SAFTypeLibNET
               values.Add(oldID)
               mConnect.Run("UPDATE " & SAFType & " SET " & String.Join(", ", names.Select(Function(name, i) name & "=@p" & i)) & " WHERE ID=@p" & names.Count, values.ToArray())
             End If
-            Return mParent Is Nothing OrElse mParent.IsValid
+            Return Parent Is Nothing OrElse Parent.IsValid
           End Function)
         If Not saved Then
           row.Values("ID") = oldID
@@ -305,10 +288,10 @@ Namespace SAFTypeLibNET
       End Try
       mEditing = False
       mIsNew = False
-      If mParent IsNot Nothing Then
+      If Parent IsNot Nothing Then
         Dim params As ISAFParams = New SAFParams()
         ParamsValue(params, "ID", "1") = row.Values("ID")
-        mParent.Execute("AfterUpdate", params, 0)
+        Parent.Execute("AfterUpdate", params, 0)
       End If
       Return True
     End Function
@@ -448,7 +431,7 @@ Namespace SAFTypeLibNET
       Else
         definitions.ForEach(Sub(definition) mConnect.Run("ALTER TABLE " & SAFType & " ADD COLUMN " & definition))
       End If
-      Dim indexes As SAFParams = If(mParent Is Nothing, Nothing, TryCast(mParent.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_CREATE_PARAMS), SAFParams))
+      Dim indexes As SAFParams = If(Parent Is Nothing, Nothing, TryCast(Parent.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_CREATE_PARAMS), SAFParams))
       If indexes Is Nothing Then Return True
       For Each index As String In indexes.Names.Where(Function(key) key.StartsWith("U_") OrElse key.StartsWith("I_"))
         Dim unique As Boolean = CBool(If(ParamsValue(indexes, index, "Unique"), False))
