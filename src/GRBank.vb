@@ -317,6 +317,7 @@ Public Class GRBank
       ISAFObject_CancelUpdate()
       mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_VALID) = False
       mData.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_ERROR_DESCRIPTION) = myErrors
+      mErrorDescription = myErrors
       Return False
     End If
 

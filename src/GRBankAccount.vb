@@ -53,12 +53,10 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 				' Randomize reseeds from the system timer on every save, so saves seeded with the
 				' same timer value draw the same suffix.
 				Randomize()
-				Dim RndNumber As Integer
+				Dim RndNumber As String
 				' Rnd returns a value in [0, 1), so Int(99999 * Rnd() + 1) always lies in
-				' 1..99999. Format pads it to five digits, but assigning the text to an Integer
-				' turns it back into a number and the padding is lost. For example, Rnd = 0.0004
-				' gives Int(40.9996) = 40, then "00040", stored as 40, so the code becomes
-				' BankAccNo & "_40".
+				' 1..99999. Format pads it to five digits: for example, Rnd = 0.0004 gives
+				' Int(40.9996) = 40, then "00040", so the code becomes BankAccNo & "_00040".
 				RndNumber = Format(Int((99999 * Rnd()) + 1), "00000")
 				' The suffix is not checked against existing rows here. Uniqueness of CODE rests
 				' on the U_GRBankAccount_CODE index declared in InitFields and Attributes.
@@ -137,14 +135,11 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
                 ' Every row is reset first, so that accounts with a listed prefix end at 0. Silent
                 ' mode is used for this reset.
                 mSAFConnect.ExecuteSQL("update GRBankAccount set ForeignAccount=0", SAFTypeLibNET.SQLExecuteEnum.SQLEXECUTESILENT)
-                ' Below 41565 the flag is only cleared, and no rows are marked foreign.
-                If LastStrucChange >= 41565 Then
-                    ' Rows whose first two characters of BankAccNo are not among these country
-                    ' codes become foreign. For example, "US12…" gets 1 and "DE89…" stays 0.
-                    ' Numbers shorter than two characters also get 1. A NULL BankAccNo makes the
-                    ' NOT IN test unknown in SQL, so those rows keep 0.
-                    mSAFConnect.ExecuteSQL("update GRBankAccount" & vbCrLf & "set ForeignAccount=1" & vbCrLf & "where not left(BankAccNo,2) in (N'AL',N'AD',N'AT',N'BE',N'BA',N'BG',N'HR',N'CY',N'CZ',N'DK',N'EE',N'FO',N'FI',N'FR',N'GE',N'DE',N'GI',N'GR',N'GL',N'HU',N'IS',N'IE',N'IT',N'LV',N'LI',N'LT',N'LU',N'MK',N'MT',N'MD',N'MC',N'ME',N'NL',N'NO',N'PL',N'PT',N'RO',N'SM',N'RS',N'SK',N'SI',N'ES',N'SE',N'CH',N'UA',N'GB')", SAFTypeLibNET.SQLExecuteEnum.SQLEXECUTE)
-                End If
+                ' Rows whose first two characters of BankAccNo are not among these country
+                ' codes become foreign. For example, "US12…" gets 1 and "DE89…" stays 0.
+                ' Numbers shorter than two characters also get 1. A NULL BankAccNo makes the
+                ' NOT IN test unknown in SQL, so those rows keep 0.
+                mSAFConnect.ExecuteSQL("update GRBankAccount" & vbCrLf & "set ForeignAccount=1" & vbCrLf & "where not left(BankAccNo,2) in (N'AL',N'AD',N'AT',N'BE',N'BA',N'BG',N'HR',N'CY',N'CZ',N'DK',N'EE',N'FO',N'FI',N'FR',N'GE',N'DE',N'GI',N'GR',N'GL',N'HU',N'IS',N'IE',N'IT',N'LV',N'LI',N'LT',N'LU',N'MK',N'MT',N'MD',N'MC',N'ME',N'NL',N'NO',N'PL',N'PT',N'RO',N'SM',N'RS',N'SK',N'SI',N'ES',N'SE',N'CH',N'UA',N'GB')", SAFTypeLibNET.SQLExecuteEnum.SQLEXECUTE)
             End If
         End If
         ' The steps above run before the shared implementation receives the same params.

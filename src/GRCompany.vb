@@ -2436,9 +2436,10 @@ CleanUp:
 
 
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjectErrorCode) = False
-            ' The text is stored on the inner object. This object's Attributes getter answers
-            ' SAFObjectErrorDescription from mErrorDescription instead.
+            ' The text is stored on the inner object, for IsValid to copy, and in mErrorDescription,
+            ' which this object's Attributes getter answers for SAFObjectErrorDescription.
             mData.Attributes(ISAFObjectAttributeEnum.SAFObjectErrorDescription) = lCheck
+            mErrorDescription = lCheck
             Return False
 
         End If

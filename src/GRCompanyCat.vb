@@ -13,7 +13,7 @@ Imports Mellaria.SAF.ServFunctions
     Private mData As ISAFObject
     Private mParent As ISAFObject
     ''' <summary>
-    ''' Returned through Attributes(OBJECTATTRMESSAGE); set by IsValid.
+    ''' Returned through Attributes(OBJECTATTRMESSAGE); set by IsValid and by a refused Update.
     ''' </summary>
     Private mErrorDescription As String = ""
 
@@ -279,12 +279,13 @@ Imports Mellaria.SAF.ServFunctions
 
 
         ' On a uniqueness conflict the edit is cancelled and edit mode is cleared. The message is
-        ' stored on mData, and False is returned without writing.
+        ' stored on mData and in mErrorDescription, and False is returned without writing.
         strUnique = CheckUniqueFields(mData)
         If strUnique <> "" Then
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.OBJECTATTRINEDITION) = False
             mData.Attributes(ISAFObjectAttributeEnum.OBJECTATTRMESSAGE) = strUnique
+            mErrorDescription = strUnique
             Return (False)
         Else
             bRet = mData.Update

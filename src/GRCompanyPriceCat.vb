@@ -327,11 +327,12 @@ Public Class GRCompanyPriceCat
         Dim mError As String = CheckUniqueFields(mData)
         If mError <> "" Then
             ' On a duplicate the pending edit is cancelled, which also discards the DXCode, TS and
-            ' SYS_FLAGS changes above. The message is stored on mData and False is returned
-            ' without calling mData.Update.
+            ' SYS_FLAGS changes above. The message is stored on mData and in mErrorDescription, and
+            ' False is returned without calling mData.Update.
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.kSAFAttNotifyProgress) = False
             mData.Attributes(ISAFObjectAttributeEnum.kSAFAttErrorDescription) = mError
+            mErrorDescription = mError
             Return False
         End If
         Return mData.Update
@@ -528,7 +529,7 @@ Public Class GRCompanyPriceCat
                     lIndexes(2, 2) = False
                     Return lIndexes
                 Case ISAFObjectAttributeEnum.kSAFAttErrorDescription
-                    ' Returns the message set by IsValid, not the one Update stores on mData.
+                    ' Returns the message of the last failed IsValid or Update.
                     Return mErrorDescription
                 Case ISAFObjectAttributeEnum.kSAFAttGroupObject
                     Return False

@@ -66,7 +66,7 @@ Public Class GRBankAccountTests
   <Theory>
   <InlineData(41000, "Update_StoredProcs", "41565", "US12=0,DE89=1")>
   <InlineData(41570, "Update_View", Nothing, "US12=1,DE89=0")>
-  <InlineData(41000, "Update_View", Nothing, "US12=0,DE89=0")>
+  <InlineData(41000, "Update_View", Nothing, "US12=1,DE89=0")>
   <InlineData(0, "Update_View", Nothing, "US12=0,DE89=1")>
   Public Sub StructureStepsFollowLastStrucChange(ByVal lastStrucChange As Integer, ByVal action As String, ByVal prevStrucChange As String, ByVal foreign As String)
     Using host As New Host()

@@ -32,6 +32,7 @@ Public Class GRBankTests
       bank.AddNew()
       Host.SetFields(bank, {"Code", "B2", "DXCode", "D2", field, value})
       Assert.False(bank.Update())
+      Assert.Equal(field & " '" & value & "' already exists.", CStr(bank.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_ERROR_DESCRIPTION)))
       Assert.Equal(field & " '" & value & "' already exists.", Host.ErrorText(bank))
       Assert.Equal(1L, CLng(host.Value("SELECT COUNT(*) FROM GRBank")))
     End Using

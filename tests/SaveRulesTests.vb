@@ -18,6 +18,7 @@ Public Class SaveRulesTests
       duplicate.AddNew()
       Host.SetFields(duplicate, {"Code", "K1", "DXCode", "K2"})
       Assert.False(duplicate.Update())
+      Assert.Equal("CODE 'K1' already exists.", CStr(duplicate.Attributes(ISAFObjectAttributeEnum.SAF_ATTR_ERROR_DESCRIPTION)))
       Assert.Equal("CODE 'K1' already exists.", Host.ErrorText(duplicate))
 
       Dim noCode As ISAFObject = host.NewObject(safType)
