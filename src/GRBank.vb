@@ -235,7 +235,7 @@ Public Class GRBank
     tmpField = tmpFields.newField
     With tmpField
       .Name = "GRBANKACCOUNT"
-      .FType = SafDataType.SAF_TPYE_OBJECT
+      .FType = SAFDataType.SAF_TYPE_OBJECT
       .LinkObject = "GRBANKACCOUNT"
       .LinkAttributes = LinkAttributeEnum.SAF_LINK_ATTR_MASTER Or LinkAttributeEnum.SAF_LINK_ATTR_MASTERSAVE
       .LinkQuery = "IDGRBANK=<?>"
@@ -250,7 +250,7 @@ Public Class GRBank
     tmpField = tmpFields.newField
     With tmpField
       .Name = "GRDEPARTMENT"
-      .FType = SafDataType.SAF_TPYE_OBJECT
+      .FType = SAFDataType.SAF_TYPE_OBJECT
       .LinkObject = "GRDEPARTMENT"
       .LinkAttributes = LinkAttributeEnum.SAF_LINK_ATTR_UPDATERELATION
       .LinkQuery = "ID=<?>"
@@ -307,7 +307,7 @@ Public Class GRBank
     ' Clears only the 256 bit of SYS_FLAGS and keeps every other bit. For example, 300 Xor 256 =
     ' 44 and 300 And 44 = 44. With 44, which lacks the bit, 44 Xor 256 = 300 and 44 And 300 = 44,
     ' so the value is unchanged.
-    mData.let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256))
+    mData.let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor SAFSysFlagEnum.SAFSysDirtyRegister))
 
     'Έλεγχος αν υπάρχουν πεδία που είναι UNIQUE και τα δεδομένα τους υπάρχουν ήδη στο αντικείμενο
     myErrors = CheckUniqueFields(mData)
@@ -436,11 +436,11 @@ Public Class GRBank
         If InStr(1, pIndex, ".") > 0 Then
           ' These attributes are switched on for mData before the linked object's field is set.
           mData.let_Attributes(ISAFObjectAttributeEnum.SAF_ATTR_HIDDEN_DATA Or ISAFObjectAttributeEnum.SAF_ATTR_CONVERT_VALUE Or ISAFObjectAttributeEnum.SAF_ATTR_CHECK_VALUE, True)
-          Dim mfieldval As Integer
-          mfieldval = InStr(1, pIndex, ".")
+          Dim dotPos As Integer
+          dotPos = InStr(1, pIndex, ".")
           Dim obj As ISAFObject
-          obj = mData.Field(Left(pIndex, mfieldval - 1))
-          obj.Field(Mid(pIndex, mfieldval + 1)) = Value
+          obj = mData.Field(Left(pIndex, dotPos - 1))
+          obj.Field(Mid(pIndex, dotPos + 1)) = Value
         Else
           mData.let_Field(pIndex, Value)
         End If

@@ -212,7 +212,7 @@ Namespace SAFTypeLibNET
     SAFDTDouble = 7
     KSAFCurrency = 8
     SAFDTVariant = 9
-    SAF_TPYE_OBJECT = 10
+    SAF_TYPE_OBJECT = 10
     SAFOBJECT = 10
     [Object] = 10
     ftLinked = 10
