@@ -60,7 +60,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 				RndNumber = Format(Int((99999 * Rnd()) + 1), "00000")
 				' The suffix is not checked against existing rows here. Uniqueness of CODE rests
 				' on the U_GRBankAccount_CODE index declared in InitFields and Attributes.
-				.Field("Code") = .Field("BankAccNo") & "_" & CStr(RndNumber)
+				.Field("Code") = .Field("BankAccNo") & "_" & RndNumber
 			End If
 			' This must follow the Code step, so that DXCODE, which also has a unique index, never
 			' copies an empty Code.
@@ -98,7 +98,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 		' On any failure the function returns Nothing instead of True, and nothing is logged.
 		If ok Then
 			' The log entry is written only when auditing for this type is set to all messages.
-			If mSAFConnect.GetAudit(0, "REGISTER", Me.ISAFObject_SAFType, 0, 4) = SAFTypeLibNET.LogTypeEnum.LOGALLMSGS Then
+			If mSAFConnect.GetAudit(0, "REGISTER", Me.ISAFObject_SAFType, 0, SAFTypeLibNET.LogTypeEnum.LOGALLMSGS) = SAFTypeLibNET.LogTypeEnum.LOGALLMSGS Then
 				Dim targetText As String = CStr(ParamsValue(Params, "TargetID"))
 				' A non-numeric TargetID becomes 0, so the lookup finds no row and nothing is
 				' logged. CLng rounds, so "12.7" selects ID 13.
@@ -579,9 +579,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 	End Function
 	
 	Private Function ISAFObject_AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-		Dim ret1 As Boolean
-        ret1 = mData.AddNew()
-		ISAFObject_AddNew = ret1
+		ISAFObject_AddNew = mData.AddNew()
 	End Function
 	
 	Private Function ISAFObject_CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate
