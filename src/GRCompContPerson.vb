@@ -54,16 +54,14 @@ Imports Mellaria.SAF.SAFTypeLibNET
     End Property
 
     Private Function ISAFObject_Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
-        Dim vRes As Boolean
         ' DXCODE has a unique index (see InitFields and IndexDefinition), so an empty code gets a
         ' value from GetDXCode, seeded with a new GUID, before saving.
         If mData.Field("DXCode") = "" Then mData.Field("DXCode") = SAF.ServFunctions.SAFServFunctions.GetDXCode(mData, Guid.NewGuid.ToString)
         mData.Field("TS") = Now
         ' Clears bit &H100 and keeps every other bit, because x And (x Xor &H100) equals x And Not
         ' &H100. For example, &H1FF gives &HFF, and &H0FF stays &HFF.
-        mData.let_Field("SYS_FLAGS", Int(mData.Field("SYS_FLAGS")) And (Int(mData.Field("SYS_FLAGS")) Xor &H100I))
-        vRes = mData.Update
-        Return vRes
+        mData.let_Field("SYS_FLAGS", Int(mData.Field("SYS_FLAGS")) And (Int(mData.Field("SYS_FLAGS")) Xor SAFSysFlagEnum.SAFSysDirtyRegister))
+        Return mData.Update
     End Function
 #End Region
 
@@ -93,8 +91,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
         Next
 
         If xRes Then
-            ' The merge is logged only when GetAudit returns 4 for this type.
-            If mSAFConnect.GetAudit(0, "REGISTER", Me.SAFType, 0, 4) = 4 Then
+            ' The merge is logged only when GetAudit returns LOGALLMSGS for this type.
+            If mSAFConnect.GetAudit(0, "REGISTER", Me.SAFType, 0, LogTypeEnum.LOGALLMSGS) = LogTypeEnum.LOGALLMSGS Then
                 Dim xTargetID As Integer
                 ' xTargetID is an Integer, so a TargetID that does not parse becomes 0. The lookup
                 ' then searches ID=0 and normally finds no row, so nothing is logged.
@@ -117,13 +115,11 @@ Imports Mellaria.SAF.SAFTypeLibNET
 
     Public Function UpdateTableStruc(ByRef Params As SAFParamsTypeLib.ISAFParams)
         Dim xLastStrucChange As Integer
-        Dim xRet
-        xRet = Nothing
 
         xLastStrucChange = mSAFConnect.GetOption(0, "Database", "LastStrucChange")
         ' Runs only when the LastStrucChange option is nonzero and below the threshold, and only
         ' for the "Update_View" action.
-        If xLastStrucChange <> 0 And xLastStrucChange < CInt("20191220") Then
+        If xLastStrucChange <> 0 And xLastStrucChange < 20191220 Then
             If SAF.ServFunctions.SAFServFunctions.ParamsValue(Params, "Action") = "Update_View" Then
                 ' Fills empty or NULL person DXCode as company DXCode + SurName + FirstName. For
                 ' example, "C1" + "X" + "Y" gives "C1XY". With T-SQL string +, a NULL part makes
@@ -138,7 +134,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
         ' the option or action.
         mData.Execute("UpdateTableStruc", Params)
 
-        Return xRet
+        Return Nothing
     End Function
 
     Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As SAFParamsTypeLib.ISAFParams = Nothing, Optional pID As Integer = 0) As Object Implements ISAFObject.Execute
@@ -468,9 +464,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim vRes As Boolean
-        vRes = mData.AddNew()
-        Return vRes
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
