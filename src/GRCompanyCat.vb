@@ -25,7 +25,7 @@ Imports Mellaria.SAF.ServFunctions
     Private ReadOnly Property IsValid() As Boolean Implements ISAFObject.IsValid
         Get
             If Not mData.IsValid Then
-                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.OBJECTATTRMESSAGE))
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.OBJECTATTRMESSAGE)
                 Return False
             End If
 
@@ -44,7 +44,7 @@ Imports Mellaria.SAF.ServFunctions
             ' Drops the last three characters of SAFType, so "GRCompanyCat" gives "GRCompany". The
             ' query then uses the tables GRCompanyCatRel and GRCompanyCat and the columns
             ' IDGRCompany and IDGRCompanyCat.
-            Dim SAFName As String = CStr(Left(SAFType, Len(SAFType) - 3))
+            Dim SAFName As String = Left(SAFType, Len(SAFType) - 3)
             ' A blank Category skips the name check.
             If Trim(CStr(mData.Field("Category"))) <> "" Then
                 ' Looks at each company linked to this category and counts its category links
@@ -72,14 +72,14 @@ Imports Mellaria.SAF.ServFunctions
 
 
     Public Function AggregateRecords(ByRef Params As ISAFParams) As Object
-        Dim ColumnsOK As Boolean = True
+        Dim AllAggregated As Boolean = True
         ' Each ID entry names a record to merge. A zero value is skipped, and one failed merge
         ' marks the whole call as failed.
         For Each param As ISAFParams In ParamsObject(Params, "ID")
             Dim TargetID As Integer = ParamsValue(param, "")
             If TargetID Then
                 If Not AggrRec(mData, TargetID, Params) Then
-                    ColumnsOK = False
+                    AllAggregated = False
                 End If
             End If
         Next
@@ -87,7 +87,7 @@ Imports Mellaria.SAF.ServFunctions
 
         ' When any merge fails, nothing is logged and the function returns Nothing instead of
         ' True.
-        If ColumnsOK Then
+        If AllAggregated Then
             '  Write to Log if RegisterType is Advanced and the SAFType is registered
             If mSAFConnect.GetAudit(0, "REGISTER", SAFType) = LogTypeEnum.LOGADVANCED Then
                 ' Val turns a non-numeric TargetID into 0. The audit entry is written only if a
@@ -135,7 +135,7 @@ Imports Mellaria.SAF.ServFunctions
             .FType = SAFDataType.ftLong
             .Attributes(ISAFFieldAttributeEnum.ISROWIDFIELD) = True
             .Attributes(ISAFFieldAttributeEnum.ISSYSTEMFIELD) = True
-            .IndexType = 2 '  Primary
+            .IndexType = IndexTypeEnum.SAF_INDEX_PRIMARY
         End With
         lFields.Add(lField)
 
@@ -175,7 +175,7 @@ Imports Mellaria.SAF.ServFunctions
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.MANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.HASDEFAULT) = True
-            .IndexType = 1 '  Key
+            .IndexType = IndexTypeEnum.Indexed
         End With
         lFields.Add(lField)
 
@@ -196,7 +196,7 @@ Imports Mellaria.SAF.ServFunctions
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.MANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.HASDEFAULT) = True
-            .IndexType = 3 '  Secondary
+            .IndexType = IndexTypeEnum.SAF_INDEX_SECONDARY
         End With
         lFields.Add(lField)
 
@@ -208,7 +208,7 @@ Imports Mellaria.SAF.ServFunctions
             .Size = 127
             .Attributes(ISAFFieldAttributeEnum.MANDATORY) = True
             .Attributes(ISAFFieldAttributeEnum.HASDEFAULT) = True
-            .IndexType = 3 '  Secondary
+            .IndexType = IndexTypeEnum.SAF_INDEX_SECONDARY
         End With
         lFields.Add(lField)
 
@@ -262,7 +262,6 @@ Imports Mellaria.SAF.ServFunctions
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         Dim strUnique As String
-        Dim bRet As Boolean
         ' A blank DXCode is generated. Otherwise it is overwritten with Code only when the user
         ' option UpdateRegisterXML is set.
         If CStr(mData.Field("DXCode")) = "" Then
@@ -275,7 +274,7 @@ Imports Mellaria.SAF.ServFunctions
         mData.Field("TS") = Now()
         ' Clears only the 256 bit and keeps the rest. For 260, 260 Xor 256 = 4 and 260 And 4 = 4.
         ' For 4, 4 Xor 256 = 260 and 4 And 260 = 4, so a clear bit stays clear.
-        mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256)
+        mData.Field("SYS_FLAGS") = CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor SAFSysFlagEnum.SAFSysDirtyRegister)
 
 
         ' On a uniqueness conflict the edit is cancelled and edit mode is cleared. The message is
@@ -288,8 +287,7 @@ Imports Mellaria.SAF.ServFunctions
             mErrorDescription = strUnique
             Return (False)
         Else
-            bRet = mData.Update
-            ISAFObject_Update = bRet
+            ISAFObject_Update = mData.Update
         End If
 
     End Function
@@ -334,7 +332,7 @@ Imports Mellaria.SAF.ServFunctions
         Return (mData.Requery(memberQuery, deep, localQuery))
     End Function
 
-    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = 0) As Boolean Implements ISAFObject.Find
+    Private Function ISAFObject_Find(ByVal vFind As String, Optional ByVal direction As SAFFindDirectionEnum = SAFFindDirectionEnum.SAFNEXT) As Boolean Implements ISAFObject.Find
         Return (mData.Find(vFind, direction))
     End Function
 
@@ -358,7 +356,7 @@ Imports Mellaria.SAF.ServFunctions
         End Get
     End Property
 
-    Private Property Index(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return (mData.Field(pIndex))
         End Get
@@ -450,20 +448,20 @@ Imports Mellaria.SAF.ServFunctions
                     ' The upper bounds are inclusive, so this is 12 rows of 3 columns: table,
                     ' referencing column, False. VPInvoicesMadeOut and VPSettlements each appear
                     ' twice, once per column. A new row needs a larger first bound.
-                    Dim RTRes(11, 2) As Object
-                    RTRes(0, 0) = "GRCompanyCatRel" : RTRes(0, 1) = "IDGRCOMPANYCAT" : RTRes(0, 2) = False
-                    RTRes(1, 0) = "BPBalance" : RTRes(1, 1) = "IDGRCOMPANYCAT" : RTRes(1, 2) = False
-                    RTRes(2, 0) = "BPDaybook" : RTRes(2, 1) = "IDGRCOMPANYCAT" : RTRes(2, 2) = False
-                    RTRes(3, 0) = "BPFlow" : RTRes(3, 1) = "IDGRCOMPANYCAT" : RTRes(3, 2) = False
-                    RTRes(4, 0) = "BPGLedger" : RTRes(4, 1) = "IDGRCOMPANYCAT" : RTRes(4, 2) = False
-                    RTRes(5, 0) = "VPBalanceDebt" : RTRes(5, 1) = "IDGRCOMPANYCAT" : RTRes(5, 2) = False
-                    RTRes(6, 0) = "VPIBalance" : RTRes(6, 1) = "IDGRCOMPANYCAT" : RTRes(6, 2) = False
-                    RTRes(7, 0) = "VPInvoicesMadeOut" : RTRes(7, 1) = "IDGRCOMPANYCAT" : RTRes(7, 2) = False
-                    RTRes(8, 0) = "VPInvoicesMadeOut" : RTRes(8, 1) = "IDRECEIVERCAT" : RTRes(8, 2) = False
-                    RTRes(9, 0) = "VPFlow" : RTRes(9, 1) = "IDGRCOMPANYCAT" : RTRes(9, 2) = False
-                    RTRes(10, 0) = "VPSettlements" : RTRes(10, 1) = "IDGRCOMPANYCAT" : RTRes(10, 2) = False
-                    RTRes(11, 0) = "VPSettlements" : RTRes(11, 1) = "IDRECEIVERCAT" : RTRes(11, 2) = False
-                    Return (RTRes)
+                    Dim Links(11, 2) As Object
+                    Links(0, 0) = "GRCompanyCatRel" : Links(0, 1) = "IDGRCOMPANYCAT" : Links(0, 2) = False
+                    Links(1, 0) = "BPBalance" : Links(1, 1) = "IDGRCOMPANYCAT" : Links(1, 2) = False
+                    Links(2, 0) = "BPDaybook" : Links(2, 1) = "IDGRCOMPANYCAT" : Links(2, 2) = False
+                    Links(3, 0) = "BPFlow" : Links(3, 1) = "IDGRCOMPANYCAT" : Links(3, 2) = False
+                    Links(4, 0) = "BPGLedger" : Links(4, 1) = "IDGRCOMPANYCAT" : Links(4, 2) = False
+                    Links(5, 0) = "VPBalanceDebt" : Links(5, 1) = "IDGRCOMPANYCAT" : Links(5, 2) = False
+                    Links(6, 0) = "VPIBalance" : Links(6, 1) = "IDGRCOMPANYCAT" : Links(6, 2) = False
+                    Links(7, 0) = "VPInvoicesMadeOut" : Links(7, 1) = "IDGRCOMPANYCAT" : Links(7, 2) = False
+                    Links(8, 0) = "VPInvoicesMadeOut" : Links(8, 1) = "IDRECEIVERCAT" : Links(8, 2) = False
+                    Links(9, 0) = "VPFlow" : Links(9, 1) = "IDGRCOMPANYCAT" : Links(9, 2) = False
+                    Links(10, 0) = "VPSettlements" : Links(10, 1) = "IDGRCOMPANYCAT" : Links(10, 2) = False
+                    Links(11, 0) = "VPSettlements" : Links(11, 1) = "IDRECEIVERCAT" : Links(11, 2) = False
+                    Return (Links)
                 Case ISAFObjectAttributeEnum.OBJECTATTRMESSAGE
                     Return (mErrorDescription)
                 Case ISAFObjectAttributeEnum.OBJECTATTRINTEGRITY
