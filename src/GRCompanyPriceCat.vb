@@ -25,7 +25,7 @@ Public Class GRCompanyPriceCat
             ' The underlying object's own error is copied so the ErrorDescription attribute on
             ' this object reports it.
             If Not mData.IsValid Then
-                mErrorDescription = CType(mData.Attributes(ISAFObjectAttributeEnum.kSAFAttErrorDescription), String)
+                mErrorDescription = mData.Attributes(ISAFObjectAttributeEnum.kSAFAttErrorDescription)
                 Return False
             End If
             ' With no current record there is nothing to check, so only a failure of the
@@ -41,13 +41,12 @@ Public Class GRCompanyPriceCat
         End Get
     End Property
 
-    Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = Nothing) As Object Implements ISAFObject.Execute
+    Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
         If params Is Nothing Then
             params = mSAFConnect.Parent.newISAFParams
-            ' Integer Nothing is 0, so an ID of 0 is never placed in params. The ID is added only
-            ' when the caller passed no params, and because params is ByRef the caller receives
-            ' the created collection.
-            If Not pID = Nothing Then ParamsValue(params, "ID", "1") = pID
+            ' An ID of 0 is never placed in params. The ID is added only when the caller passed no
+            ' params, and because params is ByRef the caller receives the created collection.
+            If pID <> 0 Then ParamsValue(params, "ID", "1") = pID
         End If
         ' No command is handled here; every name goes to mData.
         Select Case name
@@ -321,18 +320,18 @@ Public Class GRCompanyPriceCat
         ' Clears only the 256 bit of SYS_FLAGS and keeps every other bit. X Xor 256 flips that
         ' bit, and And-ing with the original keeps it off in both cases: 260 Xor 256 = 4, 260 And
         ' 4 = 4; 4 Xor 256 = 260, 4 And 260 = 4.
-        mData.let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256))
+        mData.let_Field("SYS_FLAGS", CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor SAFSysFlagEnum.SAFSysDirtyRegister))
         ' CheckUniqueFields runs after TS, SYS_FLAGS and DXCode are changed, so it sees the record
         ' as it would be saved.
-        Dim mError As String = CheckUniqueFields(mData)
-        If mError <> "" Then
+        Dim lError As String = CheckUniqueFields(mData)
+        If lError <> "" Then
             ' On a duplicate the pending edit is cancelled, which also discards the DXCode, TS and
             ' SYS_FLAGS changes above. The message is stored on mData and in mErrorDescription, and
             ' False is returned without calling mData.Update.
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.kSAFAttNotifyProgress) = False
-            mData.Attributes(ISAFObjectAttributeEnum.kSAFAttErrorDescription) = mError
-            mErrorDescription = mError
+            mData.Attributes(ISAFObjectAttributeEnum.kSAFAttErrorDescription) = lError
+            mErrorDescription = lError
             Return False
         End If
         Return mData.Update
@@ -417,9 +416,9 @@ Public Class GRCompanyPriceCat
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                     ' This attribute is set on mData before the child object is read from it.
                     mData.let_Attributes(ISAFObjectAttributeEnum.kSAFAttObjUseParentConnect, True)
-                    Dim retPos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
-                    Dim objName As String = Left(pIndex, retPos - 1)
-                    Dim Field As String = Mid(pIndex, retPos + 1)
+                    Dim dotPos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
+                    Dim objName As String = Left(pIndex, dotPos - 1)
+                    Dim Field As String = Mid(pIndex, dotPos + 1)
                     Dim childObject As ISAFObject = mData.Field(objName)
                     childObject.Field(Field) = value
                 Else
@@ -517,17 +516,17 @@ Public Class GRCompanyPriceCat
                     ' VB bounds are upper indexes, so this is a 3 by 3 array. Each row holds an
                     ' object name, the column in it that refers to this record, and a flag. The
                     ' rows mirror the GRCOMPANY, PCATPCOMPANY and GRPRICECATREL link fields.
-                    Dim lIndexes(2, 2) As Object
-                    lIndexes(0, 0) = "GRCompany"
-                    lIndexes(0, 1) = "IDGRCOMPANYPRICECAT"
-                    lIndexes(0, 2) = True
-                    lIndexes(1, 0) = "GRCompany"
-                    lIndexes(1, 1) = "IDGRCOMPANYPRICECATP"
-                    lIndexes(1, 2) = True
-                    lIndexes(2, 0) = "GRPriceCatRel"
-                    lIndexes(2, 1) = "IDGRCOMPANYPRICECAT"
-                    lIndexes(2, 2) = False
-                    Return lIndexes
+                    Dim lLinks(2, 2) As Object
+                    lLinks(0, 0) = "GRCompany"
+                    lLinks(0, 1) = "IDGRCOMPANYPRICECAT"
+                    lLinks(0, 2) = True
+                    lLinks(1, 0) = "GRCompany"
+                    lLinks(1, 1) = "IDGRCOMPANYPRICECATP"
+                    lLinks(1, 2) = True
+                    lLinks(2, 0) = "GRPriceCatRel"
+                    lLinks(2, 1) = "IDGRCOMPANYPRICECAT"
+                    lLinks(2, 2) = False
+                    Return lLinks
                 Case ISAFObjectAttributeEnum.kSAFAttErrorDescription
                     ' Returns the message of the last failed IsValid or Update.
                     Return mErrorDescription
