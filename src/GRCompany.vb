@@ -174,11 +174,11 @@ ErrHandler:
     ''' object afterwards.
     ''' </summary>
     Public Function UpdateTableStruc(ByRef pParams As ISAFParams)
-        Dim lInSAF As Integer
+        Dim lLastStrucChange As Integer
         Dim lParams As ISAFParams
 
         ' The option is read before any change made below.
-        lInSAF = CType(mSAFConnect.GetOption(0, "Database", "LastStrucChange", 0, False), Integer)
+        lLastStrucChange = CType(mSAFConnect.GetOption(0, "Database", "LastStrucChange", 0, False), Integer)
 
 
         If CType(ServFunctions.SAFServFunctions.ParamsValue(pParams, "Action"), String) = "Update_View" Then
@@ -219,9 +219,9 @@ ErrHandler:
             lParams = Nothing
         End If
 
-        ' Not binds only to (lInSAF = 0). The step therefore runs when the option is non-zero
+        ' Not binds only to (lLastStrucChange = 0). The step therefore runs when the option is non-zero
         ' and below 41646, and only for the Update_View action.
-        If Not (lInSAF = 0) And (lInSAF < 41646) Then
+        If Not (lLastStrucChange = 0) And (lLastStrucChange < 41646) Then
             If CType(ServFunctions.SAFServFunctions.ParamsValue(pParams, "Action"), String) = "Update_View" Then
                 ' Every existing company gets EInvoicePresent=1, outside a transaction. New
                 ' records get the same through the field's default value.
@@ -363,8 +363,8 @@ ErrHandler:
         Dim lInvoiceCount As Integer
         Dim lVoucherCount As Integer
         Dim lJoinCount As Integer = 0
-        Dim lInvoiceNoses As String = ""
-        Dim lVoucherNoses As String = ""
+        Dim lInvoiceNotes As String = ""
+        Dim lVoucherNotes As String = ""
         Dim lInvoiceNo As String = ""
         Dim lVoucherNo As String = ""
         Dim lResult As Boolean = True
@@ -671,9 +671,9 @@ ErrHandler:
                     ' The same line goes into both the invoice's and the voucher's audit text.
                     ' It shows only the net part, in the row's currency code, not the
                     ' difference part.
-                    lInvoiceNoses = lInvoiceNoses & If(Len(lInvoiceNoses) = 0, "", vbCrLf) & "Invoice " & lInvoiceNo & " joined with prepayment on voucher " & lVoucherNo & ", amount:" & CStr(lNetAmountTmp) & " " & CType(lVoucherRows.Field("cur"), String)
+                    lInvoiceNotes = lInvoiceNotes & If(Len(lInvoiceNotes) = 0, "", vbCrLf) & "Invoice " & lInvoiceNo & " joined with prepayment on voucher " & lVoucherNo & ", amount:" & CStr(lNetAmountTmp) & " " & CType(lVoucherRows.Field("cur"), String)
 
-                    lVoucherNoses = lVoucherNoses & If(Len(lVoucherNoses) = 0, "", vbCrLf) & "Invoice " & lInvoiceNo & " joined with prepayment on voucher " & lVoucherNo & ", amount:" & CStr(lNetAmountTmp) & " " & CType(lVoucherRows.Field("cur"), String)
+                    lVoucherNotes = lVoucherNotes & If(Len(lVoucherNotes) = 0, "", vbCrLf) & "Invoice " & lInvoiceNo & " joined with prepayment on voucher " & lVoucherNo & ", amount:" & CStr(lNetAmountTmp) & " " & CType(lVoucherRows.Field("cur"), String)
 
                     ' Deleting the row depends on the net amount alone.
                     If lAmount = 0 Then
@@ -734,13 +734,13 @@ ErrHandler:
                             ' The last WriteLog argument is today's date as an OLE Automation
                             ' date number.
                             If mSAFConnect.GetAudit(mSAFConnect.UserID, "DOCUMENT", lVoucherObj.SAFType, 0, SAFAuditEnum.SAFAuditFull) = SAFAuditEnum.SAFAuditFull Then
-                                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, lIDVDVoucher, lVoucherNoses, lVoucherNo, CInt(Today.ToOADate()))
+                                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, lIDVDVoucher, lVoucherNotes, lVoucherNo, CInt(Today.ToOADate()))
                             End If
 
                             lVoucherObj = Nothing
                             lParams = Nothing
 
-                            lVoucherNoses = ""
+                            lVoucherNotes = ""
                             lIDVDVoucher = CType(lVoucherRows.Field("IDVDVoucher"), Integer)
                             lDocName = CType(lVoucherRows.Field("DocName"), String)
 
@@ -757,7 +757,7 @@ ErrHandler:
             ' and the log entry.
             lVoucherObj = mSAFConnect.Parent.NewObject(CType(lInvoices.Field("RefType"), String))
             If mSAFConnect.GetAudit(mSAFConnect.UserID, "DOCUMENT", lVoucherObj.SAFType, 0, SAFAuditEnum.SAFAuditFull) = SAFAuditEnum.SAFAuditFull Then
-                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, CType(lInvoices.Field("ID"), Integer), lInvoiceNoses, lInvoiceNo, CInt(Today.ToOADate()))
+                mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, CType(lInvoices.Field("ID"), Integer), lInvoiceNotes, lInvoiceNo, CInt(Today.ToOADate()))
             End If
             lVoucherObj = Nothing
             lParams = Nothing
@@ -769,7 +769,7 @@ ErrHandler:
                 Exit While
             Else
                 lInvoices.NextRec()
-                lInvoiceNoses = ""
+                lInvoiceNotes = ""
 
             End If
 
@@ -784,7 +784,7 @@ ErrHandler:
         ServFunctions.SAFServFunctions.ParamsValue(lParams, "CalcApproxRateDiff") = mSAFConnect.GetUserOption(mSAFConnect.UserID, "VDVoucher", "CalcApproxRateDiffOnJoinDoc", 1, False)
         lVoucherObj.Execute("AfterUpdate", lParams, 0)
         If mSAFConnect.GetAudit(mSAFConnect.UserID, "DOCUMENT", lVoucherObj.SAFType, 0, SAFAuditEnum.SAFAuditFull) = SAFAuditEnum.SAFAuditFull Then
-            mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, lIDVDVoucher, lVoucherNoses, lVoucherNo, CInt(Today.ToOADate()))
+            mSAFConnect.WriteLog(LogActionEnum.SAFLogUpdate, lVoucherObj.SAFType, lIDVDVoucher, lVoucherNotes, lVoucherNo, CInt(Today.ToOADate()))
         End If
         lVoucherObj = Nothing
         lParams = Nothing
@@ -2387,16 +2387,12 @@ CleanUp:
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim rVal As Boolean
-
-        rVal = mData.AddNew()
-        Return rVal
+        Return mData.AddNew()
 
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         Dim lCheck As String
-        Dim rVal As Boolean
 
         'Set value with OnUpdate - Use system attributes
         If (CType(mData.Field("DXCode"), String) = "") Then
@@ -2427,8 +2423,7 @@ CleanUp:
         ' An empty result means no unique field clashes. Any other text is used as the error
         ' description.
         If (lCheck = "") Then
-            rVal = mData.Update()
-            Return rVal
+            Return mData.Update()
         Else
             ' The pending edit is dropped before the error is reported, including the DXCode,
             ' ExportCode and TS values set above.
@@ -2501,7 +2496,7 @@ CleanUp:
         End Get
     End Property
     '----------------------------------------------------------------------------------------
-    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
@@ -2515,12 +2510,12 @@ CleanUp:
                 ' "GRCURRENCY.Code" sets Code on the GRCURRENCY link, and for "A.B.C" the link
                 ' A receives "B.C". The TransPath attribute is set on the inner object first.
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                    Dim vMData As ISAFObject
+                    Dim lMember As ISAFObject
 
                     mData.let_Attributes(ISAFObjectAttributeEnum.SAFObjectTransPath, True)
                     Dim lDotPos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
-                    vMData = CType(mData.Field(Left(pIndex, lDotPos - 1)), ISAFObject)
-                    vMData.Field(Mid(pIndex, lDotPos + 1)) = Value
+                    lMember = mData.Field(Left(pIndex, lDotPos - 1))
+                    lMember.Field(Mid(pIndex, lDotPos + 1)) = Value
                 Else
                     mData.let_Field(pIndex, Value)
 
@@ -2972,7 +2967,7 @@ CleanUp:
             End Select
         End Get
         Set(ByVal Value As Object)
-            ' This uses the same reference/value split as the Item setter.
+            ' This uses the same reference/value split as the Field setter.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Attributes(index) = Value
             Else
